@@ -196,7 +196,9 @@ Public Class FileBrowserProvider
         If Not Me.HasWritePermission(path) OrElse Not Me.HasWritePermission(Me.GetDirectoryPath(Me.RemoveLastSlash(newPath))) Then
             Return NoWritePermissionMessage
         End If
-        Return MyBase.MoveDirectory(path, newPath)
+        Dim strResult As String = MyBase.MoveDirectory(path, newPath)
+        FileSystemUtils.Synchronize(Portalsettings.PortalId, Me.Portalsettings.AdministratorRoleId, Me.Portalsettings.HomeDirectory)
+        Return strResult
     End Function
 
     Public Overrides Function MoveFile(ByVal path As String, ByVal newPath As String) As String
@@ -217,8 +219,7 @@ Public Class FileBrowserProvider
         If Not Me.HasWritePermission(path) Then
             Return NoWritePermissionMessage
         End If
-        AddFile(Portalsettings.PortalId, file.InputStream, Me.AbsolutePath(path + file.GetName()), file.ContentType, file.ContentLength, path, True, True, False)
-        Return String.Empty
+        Return AddFile(Portalsettings.PortalId, file.InputStream, Me.AbsolutePath(path + file.GetName()), file.ContentType, file.ContentLength, path, True, True, False)
     End Function
 
     Public Overrides Function ToString() As String

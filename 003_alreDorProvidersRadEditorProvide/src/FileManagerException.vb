@@ -1,5 +1,6 @@
 Imports System.Runtime.Serialization
 
+<Serializable()>
 Public Class FileManagerException
     Inherits System.Exception
 
@@ -19,7 +20,7 @@ Public Class FileManagerException
     ''' Rebuilds the exception from serialized data; the base constructor restores the message,
     ''' inner exception and stack trace.
     ''' </summary>
-    Public Sub New(ByRef info As SerializationInfo, ByRef context As StreamingContext)
+    Public Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
     End Sub
 #End Region

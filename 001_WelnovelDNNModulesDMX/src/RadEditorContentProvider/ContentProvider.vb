@@ -203,8 +203,7 @@ Namespace RadEditorContentProvider
         End Function
 
         Public Overrides Function StoreFile(ByVal file As Telerik.Web.UI.UploadedFile, ByVal path As String, ByVal name As String, ByVal ParamArray arguments() As String) As String
-            AddFile(Portalsettings.PortalId, file.InputStream, AbsolutePath(path & file.GetName), file.ContentType, file.ContentLength, path, True, True, False)
-            Return String.Empty
+            Return AddFile(Portalsettings.PortalId, file.InputStream, AbsolutePath(path & file.GetName), file.ContentType, file.ContentLength, path, True, True, False)
         End Function
 
         Public Overrides Function ToString() As String
@@ -225,7 +224,7 @@ Namespace RadEditorContentProvider
                 Dim objPath As String = objEntry.FullPath(False, Threading.Thread.CurrentThread.Name)
                 lstDirectories.Add(New Telerik.Web.UI.Widgets.DirectoryItem(objEntry.Title, String.Empty, _
                        objPath, objPath, GetEntryPermissions(objEntry), _
-                       GetChildFiles(objEntry, path), GetChildDirectories(objEntry, path)))
+                       GetChildFiles(objEntry, objPath), GetChildDirectories(objEntry, objPath)))
             Next
             If lstDirectories.Count > 0 Then
                 DataCache.SetCache(strCacheKey & objParent.EntryId.ToString, lstDirectories.ToArray)
@@ -251,7 +250,7 @@ Namespace RadEditorContentProvider
                     If Me.SearchPatterns.Length = 1 Then
                         If Me.SearchPatterns(0) = "*.*" Then
                             arrFiles.Add(New Telerik.Web.UI.Widgets.FileItem(objEntry.Title & System.IO.Path.GetExtension(objEntry.OriginalFileName) _
-                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName) _
+                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName).TrimStart("."c) _
                                                                             , Convert.ToDouble(objEntry.FileSize) _
                                                                             , CombinePath(path, objEntry.DavName(False)) _
                                                                             , GetDownloadUrl(objEntry.EntryId) _
@@ -262,7 +261,7 @@ Namespace RadEditorContentProvider
                         For Each strPattern As String In Me.SearchPatterns
                             If strPattern = "*.*" Then
                                 arrFiles.Add(New Telerik.Web.UI.Widgets.FileItem(objEntry.Title & System.IO.Path.GetExtension(objEntry.OriginalFileName) _
-                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName) _
+                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName).TrimStart("."c) _
                                                                             , Convert.ToDouble(objEntry.FileSize) _
                                                                             , CombinePath(path, objEntry.DavName(False)) _
                                                                             , GetDownloadUrl(objEntry.EntryId) _
@@ -270,7 +269,7 @@ Namespace RadEditorContentProvider
                                                                             , objDirectoryPermissions))
                             ElseIf strPattern.ToLower.Replace(".", "").Replace("*", "") = System.IO.Path.GetExtension(objEntry.OriginalFileName).ToLower.Replace(".", "") Then
                                 arrFiles.Add(New Telerik.Web.UI.Widgets.FileItem(objEntry.Title & System.IO.Path.GetExtension(objEntry.OriginalFileName) _
-                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName) _
+                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName).TrimStart("."c) _
                                                                             , Convert.ToDouble(objEntry.FileSize) _
                                                                             , CombinePath(path, objEntry.DavName(False)) _
                                                                             , GetDownloadUrl(objEntry.EntryId) _
@@ -280,7 +279,7 @@ Namespace RadEditorContentProvider
                         Next
                     Else
                         arrFiles.Add(New Telerik.Web.UI.Widgets.FileItem(objEntry.Title & System.IO.Path.GetExtension(objEntry.OriginalFileName) _
-                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName) _
+                                                                            , System.IO.Path.GetExtension(objEntry.OriginalFileName).TrimStart("."c) _
                                                                             , Convert.ToDouble(objEntry.FileSize) _
                                                                             , CombinePath(path, objEntry.DavName(False)) _
                                                                             , GetDownloadUrl(objEntry.EntryId) _

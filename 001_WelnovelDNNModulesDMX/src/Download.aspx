@@ -1,0 +1,1 @@
+<%@ Page Inherits="Welnovel.DNN.Modules.DMX.Download" AutoEventWireup="false" %>
