@@ -71,8 +71,8 @@ Namespace Services.FileSystem
             Files.RemoveAll(Function(f) f.FolderId = folder.FolderID AndAlso f.FileName = Path.GetFileName(sourceFile))
         End Sub
 
-        ''' <summary>Fills the table anew from the disk; folders keep their ids and storage locations, and the
-        ''' files of database folders stay as they are.</summary>
+        ''' <summary>Fills the table anew from the disk; folders keep their ids and storage locations (a new one
+        ''' holding name.resources files is secure), and the files of database folders stay as they are.</summary>
         Public Shared Sub Synchronize(ByVal portalId As Integer, ByVal administratorRoleId As Integer, ByVal homeDirectory As String)
             Dim home As String = PortalController.GetCurrentPortalSettings().HomeDirectoryMapPath
             If home <> _filledFrom Then
@@ -83,7 +83,7 @@ Namespace Services.FileSystem
             For Each dir As String In New String() {home}.Concat(Directory.GetDirectories(home, "*", SearchOption.AllDirectories))
                 Dim folderPath As String = If(dir = home, "", dir.Substring(home.Length) & "/")
                 Dim folder As FolderInfo = oldFolders.Find(Function(f) f.FolderPath = folderPath)
-                If folder Is Nothing Then folder = New FolderInfo With {.FolderID = NewId(), .FolderName = Path.GetFileName(dir.TrimEnd("/"c)), .FolderPath = folderPath}
+                If folder Is Nothing Then folder = New FolderInfo With {.FolderID = NewId(), .FolderName = Path.GetFileName(dir.TrimEnd("/"c)), .FolderPath = folderPath, .StorageLocation = If(Directory.GetFiles(dir, "*.resources").Length > 0, 1, 0)}
                 Folders.Add(folder)
                 If folder.StorageLocation = 2 Then
                     Files.AddRange(oldFiles.FindAll(Function(f) f.FolderId = folder.FolderID))
