@@ -5,7 +5,8 @@ Imports System.Text
 Imports Telerik.Web.UI.Widgets
 Imports Xunit
 
-''' <summary>The jobs of 001's DMX content provider, its dialog and its download page.</summary>
+''' <summary>The jobs of 001's DMX content provider, its dialog and its download page, and the calls that both
+''' providers hand to the base, with "//" collapsed.</summary>
 Public Class ContentProviderTests : Inherits SiteTest
 
     ''' <summary>The repository: Reports, owned by the administrator (1), holds 2026, owned by a registered user (2).</summary>
@@ -96,10 +97,12 @@ Public Class ContentProviderTests : Inherits SiteTest
         Assert.Equal("report body", Example.Program.ServePage(Site, url))
     End Sub
 
-    <Fact>
-    Public Sub CallsHandedToTheBaseWorkOnTheSitesDisk()
+    <Theory>
+    <InlineData(Dmx)>
+    <InlineData(FileBrowser)>
+    Public Sub CallsHandedToTheBaseWorkOnTheSitesDisk(ByVal typeName As String)
         MakeFile("Docs/a.txt", "hello")
-        Dim target As FileSystemContentProvider = Provider(Dmx)
+        Dim target As FileSystemContentProvider = Provider(typeName)
         Assert.True(target.CanCreateDirectory)
         Assert.Equal("", target.CreateDirectory("/Portals/0/Docs/", "New"))
         Assert.True(Directory.Exists(Home & "Docs/New"))

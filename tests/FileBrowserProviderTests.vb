@@ -1,5 +1,3 @@
-Imports System.Drawing
-Imports System.Drawing.Imaging
 Imports System.IO
 Imports DotNetNuke.Services.FileSystem
 Imports Telerik.Web.UI.Widgets
@@ -106,17 +104,5 @@ Public Class FileBrowserProviderTests : Inherits SiteTest
         File.WriteAllText(Path.Combine(Directory.CreateDirectory(Path.GetDirectoryName(logs)).FullName, "FileBrowserDebug.txt"), "")
         Provider(FileBrowser).ResolveRootDirectoryAsTree("/Portals/0/")
         Assert.Contains("Resolving as Tree: /Portals/0/", File.ReadAllText(Directory.GetFiles(logs).Single()))
-    End Sub
-
-    <Fact>
-    Public Sub CallsHandedToTheBaseCollapseDoubleSlashes()
-        MakeFile("Docs/a.txt", "hello")
-        Dim target As FileSystemContentProvider = Provider(FileBrowser)
-        Using content As New StreamReader(target.GetFile("/Portals/0//Docs/a.txt"))
-            Assert.Equal("hello", content.ReadToEnd())
-        End Using
-        Assert.Equal({"a.txt", "/Portals/0/Docs/"}, {target.GetFileName("/Portals/0//Docs/a.txt"), target.GetPath("/Portals/0//Docs/a.txt")})
-        Assert.Equal("", target.StoreBitmap(New Bitmap(5, 2), "/Portals/0/Docs/b.png", ImageFormat.Png))
-        Assert.Equal(5, New Bitmap(Home & "Docs/b.png").Width)
     End Sub
 End Class
