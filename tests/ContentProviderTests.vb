@@ -33,8 +33,10 @@ Public Class ContentProviderTests : Inherits SiteTest
         Dim year As DirectoryItem = reports.Directories.Single()
         Assert.Equal({"DMX", "Reports", "/Reports", "2026", "/Reports/2026", "r.txt"}, {tree.Name, reports.Name, reports.FullPath, year.Name, year.FullPath, Names(year.Files)})
         Assert.Equal({CType(0, PathPermissions), PathPermissions.Read, PathPermissions.Read Or PathPermissions.Upload Or PathPermissions.Delete}, {tree.Permissions, reports.Permissions, year.Permissions})
-        SignIn("admin")
-        Assert.Equal(PathPermissions.Read Or PathPermissions.Upload, Provider(Dmx).ResolveRootDirectoryAsTree("/Portals/0/").Permissions)
+        ' The administrator next, with the registered user's answers still in the cache
+        Example.Program.BeginRequest(Site, Example.Program.MakeUser("admin"))
+        tree = Provider(Dmx).ResolveRootDirectoryAsTree("/Portals/0/")
+        Assert.Equal({PathPermissions.Read Or PathPermissions.Upload, PathPermissions.Read Or PathPermissions.Upload Or PathPermissions.Delete}, {tree.Permissions, tree.Directories.Single().Permissions})
     End Sub
 
     <Theory>
@@ -44,6 +46,7 @@ Public Class ContentProviderTests : Inherits SiteTest
         For Each name As String In {"r.txt", "p.png", "q.pdf"}
             Upload(Provider(Dmx), "/Reports/", name, Image(2, 2))
         Next
+        Assert.Equal("p.png", Names(Provider(Dmx, "*.png").ResolveDirectory("/Reports").Files))
         Dim listing As DirectoryItem = Provider(Dmx, patterns.Split(","c)).ResolveDirectory("/Reports")
         Assert.Equal({expected, "2026"}, {Names(listing.Files), Names(listing.Directories)})
         Dim picture As FileItem = listing.Files.Single(Function(f) f.Name = "p.png")

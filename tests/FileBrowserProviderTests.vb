@@ -16,7 +16,7 @@ Public Class FileBrowserProviderTests : Inherits SiteTest
         Assert.Equal(Writers, tree.Permissions)
         Assert.Equal("<img src=""/Portals/0/top.jpg"" width=""40"">", tree.Files.Single().Attributes("Thumb"))
         Dim docs As DirectoryItem = tree.Directories.Single()
-        Assert.Equal({"Docs", "/Portals/0/Docs/", "a.txt", "Sub", "b.txt"}, {docs.Name, docs.FullPath, Names(docs.Files), docs.Directories.Single().Name, Names(docs.Directories.Single().Files)})
+        Assert.Equal({"Docs", "/Portals/0/Docs/", "a.txt", "/Portals/0/Docs/a.txt", "Sub", "b.txt"}, {docs.Name, docs.FullPath, Names(docs.Files), docs.Files.Single().Url, docs.Directories.Single().Name, Names(docs.Directories.Single().Files)})
         SignIn("registered")
         tree = Provider(FileBrowser).ResolveRootDirectoryAsTree("/Portals/0/")
         Assert.Equal({PathPermissions.Read, PathPermissions.Read}, {tree.Permissions, tree.Directories.Single().Permissions})
@@ -25,6 +25,7 @@ Public Class FileBrowserProviderTests : Inherits SiteTest
     <Theory>
     <InlineData("*.*", "a.txt,b.PNG,c.pdf")>
     <InlineData("*.png,*.pdf", "b.PNG,c.pdf")>
+    <InlineData("*.png", "b.PNG")>
     Public Sub ListingIsFilteredBySearchPatterns(ByVal patterns As String, ByVal expected As String)
         MakeFile("Docs/a.txt") : MakeFile("Docs/b.PNG") : MakeFile("Docs/c.pdf") : MakeFile("Docs/Sub/d.txt")
         Dim listing As DirectoryItem = Provider(FileBrowser, patterns.Split(","c)).ResolveDirectory("/Portals/0/Docs/")
@@ -86,6 +87,12 @@ Public Class FileBrowserProviderTests : Inherits SiteTest
         Assert.Equal("", Upload(target, "/Portals/0/Secure/", "a.txt", {65}))
         Assert.Equal("", Upload(target, "/Portals/0/Database/", "b.txt", {66}))
         Assert.Equal("InvalidFileName", Upload(target, "/Portals/0/Standard/", "it's.txt", {67}))
+        Assert.Equal("InvalidFileExtension", Upload(Provider(FileBrowser, "*.png"), "/Portals/0/Standard/", "page.aspx", {60}))
+        ' An upload whose stream fails is reported and leaves neither file nor record
+        Dim broken As New MemoryStream({65}), lost As New Telerik.Web.UI.UploadedFile(broken, "lost.txt")
+        broken.Close()
+        Assert.NotEqual("", target.StoreFile(lost, "/Portals/0/Standard/", "lost.txt"))
+        Assert.Equal("pic.png", Names(target.ResolveDirectory("/Portals/0/Standard/").Files))
         Assert.Equal({"pic.png", "a.txt.resources"}, {Path.GetFileName(Directory.GetFiles(Home & "Standard").Single()), Path.GetFileName(Directory.GetFiles(Home & "Secure").Single())})
         Assert.Empty(Directory.GetFiles(Home & "Database"))
         Dim picture As DotNetNuke.Services.FileSystem.FileInfo = CType(FileSystemUtils.GetFilesByFolder(0, FileSystemUtils.GetFolder(0, "Standard/").FolderID)(0), DotNetNuke.Services.FileSystem.FileInfo)

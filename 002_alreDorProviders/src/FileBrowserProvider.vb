@@ -205,10 +205,10 @@ Public Class FileBrowserProvider
         If Not Me.HasWritePermission(Me.GetDirectoryPath(path)) OrElse Not Me.HasWritePermission(Me.GetDirectoryPath(newPath)) Then
             Return NoWritePermissionMessage
         End If
-        MyBase.MoveFile(path, newPath)
+        Dim strResult As String = MyBase.MoveFile(path, newPath)
         FileSystemUtils.Synchronize(Portalsettings.PortalId, Me.Portalsettings.AdministratorRoleId, Me.Portalsettings.HomeDirectory)
 
-        Return String.Empty
+        Return strResult
     End Function
 
     Public Overrides Function StoreBitmap(ByVal bitmap As Bitmap, ByVal url As String, ByVal format As System.Drawing.Imaging.ImageFormat) As String
@@ -218,6 +218,9 @@ Public Class FileBrowserProvider
     Public Overrides Function StoreFile(ByVal file As Telerik.Web.UI.UploadedFile, ByVal path As String, ByVal name As String, ByVal ParamArray arguments As String()) As String
         If Not Me.HasWritePermission(path) Then
             Return NoWritePermissionMessage
+        End If
+        If Not Me.IsExtensionAllowed(IO.Path.GetExtension(file.GetName())) Then
+            Return "InvalidFileExtension"
         End If
         Return AddFile(Portalsettings.PortalId, file.InputStream, Me.AbsolutePath(path + file.GetName()), file.ContentType, file.ContentLength, path, True, True, False)
     End Function
@@ -258,7 +261,7 @@ Public Class FileBrowserProvider
                     permissions = PathPermissions.Read Or PathPermissions.Upload Or PathPermissions.Delete
                 End If
 
-                result.Add(New DirectoryItem(objSubFolder.FolderName, String.Empty, Me.CombinePath(Portalsettings.HomeDirectory, objSubFolder.FolderPath), objSubFolder.FolderPath, permissions, Me.GetChildFiles(objSubFolder.FolderPath), Me.GetChildDirectories(objSubFolder.FolderPath)))
+                result.Add(New DirectoryItem(objSubFolder.FolderName, String.Empty, Me.CombinePath(Portalsettings.HomeDirectory, objSubFolder.FolderPath), objSubFolder.FolderPath, permissions, Me.GetChildFiles(Me.CombinePath(Portalsettings.HomeDirectory, objSubFolder.FolderPath)), Me.GetChildDirectories(objSubFolder.FolderPath)))
             End If
         Next
         If result.Count > 0 Then
@@ -283,7 +286,7 @@ Public Class FileBrowserProvider
 
             For Each fileModel As DotNetNuke.Services.FileSystem.FileInfo In fileModels
                 If Me.SearchPatterns.Length = 1 Then
-                    If Me.SearchPatterns(0) = "*.*" Then
+                    If Me.SearchPatterns(0) = "*.*" OrElse Me.SearchPatterns(0).ToLower.Replace(".", "").Replace("*", "") = fileModel.Extension.ToLower.Replace(".", "") Then
                         files.Add(New FileItem(fileModel.FileName, fileModel.Extension, Convert.ToDouble(fileModel.Size), String.Empty, Me.CombinePath(path, fileModel.FileName), fileModel.FileId, permissions))
                     End If
                 Else
@@ -345,7 +348,12 @@ Public Class FileBrowserProvider
 
         'Update File
         If objFolder.StorageLocation <> 0 Or Not synchronize Then
-            WriteStream(fileId, inStream, fileName, objFolder.StorageLocation, closeInputStream)
+            Try
+                WriteStream(fileId, inStream, fileName, objFolder.StorageLocation, closeInputStream)
+            Catch ex As Exception
+                FileSystemUtils.DeleteFile(fileName, Portalsettings, clearCache)
+                Return ex.Message
+            End Try
         End If
 
         strMessage += UpdateFileData(fileId, objFolder.FolderID, PortalId, strFileName, extension, contentType, length, folderName)
@@ -402,6 +410,7 @@ Public Class FileBrowserProvider
             End If
 
         Catch exc As Exception
+            Throw
         Finally
             If Not IsNothing(inStream) And closeInputStream Then
                 inStream.Close()
@@ -421,11 +430,12 @@ Public Class FileBrowserProvider
             Dim objImage As System.Drawing.Image
             Dim intHeight As Integer = Nothing
             Dim intWidth As Integer = Nothing
+            Dim objStream As System.IO.Stream = Nothing
             Const strImageTypes As String = "jpg,jpeg,jpe,gif,bmp,png,swf,"
             If Convert.ToBoolean(InStr(1, strImageTypes, extension.ToLower & ",")) Then
                 Try
                     Dim objFileInfo As DotNetNuke.Services.FileSystem.FileInfo = objFileController.GetFileById(fileID, PortalId)
-                    Dim objStream As System.IO.Stream = FileSystemUtils.GetFileStream(objFileInfo)
+                    objStream = FileSystemUtils.GetFileStream(objFileInfo)
 
                     objImage = System.Drawing.Image.FromStream(objStream)
                     intHeight = objImage.Height
@@ -435,6 +445,7 @@ Public Class FileBrowserProvider
                 Catch
                     contentType = "application/octet-stream"
                 Finally
+                    If objStream IsNot Nothing Then objStream.Close()
                     objFileController.UpdateFile(fileID, fileName, extension, length, intWidth, intHeight, contentType, folderName, folderID)
                 End Try
 

@@ -65,7 +65,7 @@ Namespace RadEditorContentProvider
         End Sub
 
         Public Overrides Function ResolveRootDirectoryAsTree(ByVal path As String) As Telerik.Web.UI.Widgets.DirectoryItem
-            Dim strCacheKey As String = "DMXRAD_CHILDDIRECTORIES_"
+            Dim strCacheKey As String = "DMXRAD_CHILDDIRECTORIES_" & UserId.ToString & "_" & String.Join(",", Me.SearchPatterns) & "_"
             If DataCache.GetCache(strCacheKey & PortalId.ToString & "_" & path) IsNot Nothing Then
                 Return DataCache.GetCache(strCacheKey & PortalId.ToString & "_" & path)
             End If
@@ -213,7 +213,7 @@ Namespace RadEditorContentProvider
 #Region " Private Methods "
 
         Private Function GetChildDirectories(ByVal objParent As Welnovel.DNN.Modules.DMX.Entities.Entries.EntryInfo, ByVal path As String) As Telerik.Web.UI.Widgets.DirectoryItem()
-            Dim strCacheKey As String = "DMXRAD_CHILDDIRECTORIES_"
+            Dim strCacheKey As String = "DMXRAD_CHILDDIRECTORIES_" & UserId.ToString & "_" & String.Join(",", Me.SearchPatterns) & "_"
             If DataCache.GetCache(strCacheKey & objParent.EntryId.ToString) IsNot Nothing Then
                 Return DataCache.GetCache(strCacheKey & objParent.EntryId.ToString)
             End If
@@ -221,7 +221,7 @@ Namespace RadEditorContentProvider
 
             Dim colHierarchy As List(Of Welnovel.DNN.Modules.DMX.Entities.Entries.EntryInfo) = Entries.EntriesController.GetSubCollections(PortalId, objParent.EntryId, UserId, False, Threading.Thread.CurrentThread.CurrentCulture.Name)
             For Each objEntry As Welnovel.DNN.Modules.DMX.Entities.Entries.EntryInfo In colHierarchy
-                Dim objPath As String = objEntry.FullPath(False, Threading.Thread.CurrentThread.Name)
+                Dim objPath As String = objEntry.FullPath(False, Threading.Thread.CurrentThread.CurrentCulture.Name)
                 lstDirectories.Add(New Telerik.Web.UI.Widgets.DirectoryItem(objEntry.Title, String.Empty, _
                        objPath, objPath, GetEntryPermissions(objEntry), _
                        GetChildFiles(objEntry, objPath), GetChildDirectories(objEntry, objPath)))
@@ -236,19 +236,19 @@ Namespace RadEditorContentProvider
         End Function
 
         Private Function GetChildFiles(ByVal objParent As Welnovel.DNN.Modules.DMX.Entities.Entries.EntryInfo, ByVal path As String) As Telerik.Web.UI.Widgets.FileItem()
-            Dim strCacheKey As String = "DMXRAD_CHILDFILES_"
+            Dim strCacheKey As String = "DMXRAD_CHILDFILES_" & UserId.ToString & "_" & String.Join(",", Me.SearchPatterns) & "_" & path & "_"
             If DataCache.GetCache(strCacheKey & objParent.EntryId.ToString) IsNot Nothing Then
                 Return DataCache.GetCache(strCacheKey & objParent.EntryId.ToString)
             End If
             Dim arrFiles As New ArrayList
-            Dim colFiles As List(Of Welnovel.DNN.Modules.DMX.Entities.Entries.EntryInfo) = Entries.EntriesController.GetCollectionContents(PortalId, objParent.EntryId, UserId, False, Threading.Thread.CurrentThread.Name, True, True, False, True)
+            Dim colFiles As List(Of Welnovel.DNN.Modules.DMX.Entities.Entries.EntryInfo) = Entries.EntriesController.GetCollectionContents(PortalId, objParent.EntryId, UserId, False, Threading.Thread.CurrentThread.CurrentCulture.Name, True, True, False, True)
             Dim objDirectoryPermissions As Telerik.Web.UI.Widgets.PathPermissions = GetEntryPermissions(objParent)
             For Each objEntry As Welnovel.DNN.Modules.DMX.Entities.Entries.EntryInfo In colFiles
                 If objEntry.IsFile Then
                     Dim objFilePermissions As Telerik.Web.UI.Widgets.PathPermissions = Telerik.Web.UI.Widgets.PathPermissions.Read
                     If objEntry.CanEdit Then objFilePermissions = objFilePermissions Or Telerik.Web.UI.Widgets.PathPermissions.Delete
                     If Me.SearchPatterns.Length = 1 Then
-                        If Me.SearchPatterns(0) = "*.*" Then
+                        If Me.SearchPatterns(0) = "*.*" OrElse Me.SearchPatterns(0).ToLower.Replace(".", "").Replace("*", "") = System.IO.Path.GetExtension(objEntry.OriginalFileName).ToLower.Replace(".", "") Then
                             arrFiles.Add(New Telerik.Web.UI.Widgets.FileItem(objEntry.Title & System.IO.Path.GetExtension(objEntry.OriginalFileName) _
                                                                             , System.IO.Path.GetExtension(objEntry.OriginalFileName).TrimStart("."c) _
                                                                             , Convert.ToDouble(objEntry.FileSize) _
