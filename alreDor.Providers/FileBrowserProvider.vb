@@ -86,7 +86,7 @@ Public Class FileBrowserProvider
             'Create Thumbnail if the item is an image
             If String.Compare(itm.Extension, "jpg", True) = 0 Or String.Compare(itm.Extension, "gif", True) = 0 Or String.Compare(itm.Extension, "jpeg", True) = 0 Or String.Compare(itm.Extension, "bmp", True) = 0 Or _
                 String.Compare(itm.Extension, "png", True) = 0 Then
-                DirectCast(itm, FileBrowserItem).Attributes.Add("Thumb", "<img src=""" & itm.Url & """ width=""40"">")
+                itm.Attributes.Add("Thumb", "<img src=""" & itm.Url & """ width=""40"">")
             End If
 
         Next
@@ -120,7 +120,7 @@ Public Class FileBrowserProvider
             'Create Thumbnail for image
             If String.Compare(itm.Extension, "jpg", True) = 0 Or String.Compare(itm.Extension, "gif", True) = 0 Or String.Compare(itm.Extension, "jpeg", True) = 0 Or String.Compare(itm.Extension, "bmp", True) = 0 Or _
                 String.Compare(itm.Extension, "png", True) = 0 Then
-                DirectCast(itm, FileBrowserItem).Attributes.Add("Thumb", "<img src=""" & itm.Url & """ width=""40"">")
+                itm.Attributes.Add("Thumb", "<img src=""" & itm.Url & """ width=""40"">")
             End If
         Next
 
@@ -244,17 +244,16 @@ Public Class FileBrowserProvider
     Private Function GetChildDirectories(ByVal path As String) As DirectoryItem()
         Log("Loading childdirectories for " + path)
         Dim result As List(Of DirectoryItem) = New List(Of DirectoryItem)()
-        Dim sfis As ArrayList = New ArrayList()
-        sfis = FileSystemUtils.GetFoldersByParentFolder(Portalsettings.PortalId, CleanPath(path))
+        Dim subFolders As ArrayList = FileSystemUtils.GetFoldersByParentFolder(Portalsettings.PortalId, CleanPath(path))
 
         'Log
-        If sfis IsNot Nothing Then
-            Log(sfis.Count.ToString + " folders found")
+        If subFolders IsNot Nothing Then
+            Log(subFolders.Count.ToString + " folders found")
         Else
             Log("No folders found")
         End If
 
-        For Each objSubFolder As FolderInfo In sfis
+        For Each objSubFolder As FolderInfo In subFolders
             If FolderPermissionController.HasFolderPermission(objSubFolder.FolderPermissions, "READ") Then
                 Dim permissions As PathPermissions = PathPermissions.Read
                 If FolderPermissionController.HasFolderPermission(objSubFolder.FolderPermissions, "WRITE") Then
@@ -332,7 +331,7 @@ Public Class FileBrowserProvider
 
         strMessage = String.Empty
 
-        strMessage += Me.CheckValidFileName(fileName)
+        strMessage += CheckValidFileName(fileName)
 
         If strMessage.Length > 0 Then
             Return strMessage
@@ -409,8 +408,6 @@ Public Class FileBrowserProvider
                 objFileController.UpdateFileContent(fileId, objDestinationStream)
             End If
 
-        Catch exc As Exception
-            Throw
         Finally
             If Not IsNothing(inStream) And closeInputStream Then
                 inStream.Close()

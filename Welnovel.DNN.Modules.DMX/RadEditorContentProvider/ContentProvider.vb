@@ -427,9 +427,9 @@ Namespace RadEditorContentProvider
         End Function
         Private Function AbsolutePath(ByVal path As String) As String
             path = CleanPath(path)
-            Dim s As String = Portalsettings.HomeDirectoryMapPath
-            s &= path
-            Return s
+            Dim strAbsolutePath As String = Portalsettings.HomeDirectoryMapPath
+            strAbsolutePath &= path
+            Return strAbsolutePath
         End Function
 
 #End Region
