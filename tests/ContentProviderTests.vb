@@ -5,7 +5,7 @@ Imports System.Text
 Imports Telerik.Web.UI.Widgets
 Imports Xunit
 
-''' <summary>The jobs of 001's DMX content provider, its dialog and its download page, and the calls that both
+''' <summary>The jobs of the DMX content provider, its dialog and its download page, and the calls that both
 ''' providers hand to the base, with "//" collapsed.</summary>
 Public Class ContentProviderTests : Inherits SiteTest
 

@@ -3,7 +3,7 @@ Imports DotNetNuke.Services.FileSystem
 Imports Telerik.Web.UI.Widgets
 Imports Xunit
 
-''' <summary>The jobs of 002's FileBrowserProvider on the portal's own file system.</summary>
+''' <summary>The jobs of FileBrowserProvider on the portal's own file system.</summary>
 Public Class FileBrowserProviderTests : Inherits SiteTest
     Private Const NoPermission As String = "You do not have permission to change this folder!"
     Private Const Writers As PathPermissions = PathPermissions.Read Or PathPermissions.Upload Or PathPermissions.Delete
